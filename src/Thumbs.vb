@@ -49,7 +49,7 @@ Public Class Thumbs
         Catch ex As Exception
             ' Any failure returns the placeholder from the startup folder instead. If that file
             ' cannot be loaded either, the exception reaches the caller.
-            Return Image.FromFile(Application.StartupPath & "\leer.gif")
+            Return Image.FromFile(IO.Path.Combine(Application.StartupPath, "leer.gif"))
         End Try
     End Function
 
@@ -88,7 +88,7 @@ Public Class Thumbs
         Dim AbortCallBack As Image.GetThumbnailImageAbort = AddressOf Me.AbortThumbnailGeneration
         ' GetThumbnailImage requires an abort delegate, and IntPtr.Zero is its required callback
         ' data argument.
-        Return imgFullSize.GetThumbnailImage(10, 10, AbortCallBack, IntPtr.Zero)
+        Return imgFullSize.GetThumbnailImage(nWidth, nHeight, AbortCallBack, IntPtr.Zero)
     End Function
 
 #End Region

@@ -42,6 +42,7 @@ Partial Class startFrm
         Me.ToolStrip1 = New System.Windows.Forms.ToolStrip()
         Me.ToolStripLabel1 = New System.Windows.Forms.ToolStripLabel()
         Me.ToolStripButton1 = New System.Windows.Forms.ToolStripButton()
+        Me.FindFastIcon = New System.Windows.Forms.NotifyIcon(Me.components)
         Me.IconContextMenuStrip.SuspendLayout()
         CType(Me.FileSystemWatcher1, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.ToolStrip1.SuspendLayout()
@@ -181,6 +182,13 @@ Partial Class startFrm
         Me.ToolStripButton1.Text = "ToolStripButton1"
         Me.ToolStripButton1.TextAlign = System.Drawing.ContentAlignment.TopLeft
         '
+        'FindFastIcon
+        '
+        Me.FindFastIcon.ContextMenuStrip = Me.IconContextMenuStrip
+        Me.FindFastIcon.Icon = CType(resources.GetObject("FindFastIcon.Icon"), System.Drawing.Icon)
+        Me.FindFastIcon.Text = "FindFast"
+        Me.FindFastIcon.Visible = True
+        '
         'startFrm
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
@@ -221,5 +229,6 @@ Partial Class startFrm
     Friend WithEvents EmailsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents NotizenToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents Laufwerke As System.Windows.Forms.ToolStripComboBox
+    Friend WithEvents FindFastIcon As System.Windows.Forms.NotifyIcon
 End Class
 End Namespace

@@ -11,7 +11,7 @@ Public Class startFrm
         FindFastExplorer.Show()
     End Sub
 
-    Private Sub FindFastIcon_MouseDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub FindFastIcon_MouseDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles FindFastIcon.MouseDoubleClick
         FindFastExplorer.Show()
     End Sub
 
