@@ -86,10 +86,17 @@ Module NeuroFinder
         'DB Rep
         Private neurons As Dictionary(Of String, ListView)
 
+        ' The file in the DB folder that holds the neurons
+        Private datei As String
+
         Function finde(ByVal wort As String) As List(Of String)
             Dim wörter As New List(Of String)
             Try
-
+                If neurons.ContainsKey(wort) Then
+                    For Each verknüpft As ListViewItem In neurons(wort).Items
+                        wörter.Add(verknüpft.Text)
+                    Next
+                End If
                 Return wörter
             Catch ex As Exception
 
@@ -100,7 +107,11 @@ Module NeuroFinder
         Function finde(ByVal wörter As List(Of String)) As List(Of String)
             Dim einzelwörter As New List(Of String)
             Try
-
+                For Each wort As String In wörter
+                    For Each verknüpft As String In finde(wort)
+                        If Not einzelwörter.Contains(verknüpft, StringComparer.OrdinalIgnoreCase) Then einzelwörter.Add(verknüpft)
+                    Next
+                Next
                 Return einzelwörter
             Catch ex As Exception
 
@@ -109,20 +120,49 @@ Module NeuroFinder
         End Function
 
         Sub lerne(ByVal wort As String)
-
+            lerne(New List(Of String)(New String() {wort}))
         End Sub
 
+        ''' <summary>
+        ''' Links each word with all the others, then writes every neuron to the folder, one line a
+        ''' word followed by its linked words, tab-separated.
+        ''' </summary>
         Sub lerne(ByVal wörter As List(Of String))
-
+            For Each wort As String In wörter
+                If Not neurons.ContainsKey(wort) Then neurons.Add(wort, New ListView)
+                For Each anderes As String In wörter
+                    If Not String.Equals(anderes, wort, StringComparison.OrdinalIgnoreCase) AndAlso _
+                       Not neurons(wort).Items.ContainsKey(anderes) Then neurons(wort).Items.Add(anderes, anderes, -1)
+                Next
+            Next
+            Dim zeilen As New List(Of String)
+            For Each neuron As KeyValuePair(Of String, ListView) In neurons
+                Dim zeile As String = neuron.Key
+                For Each verknüpft As ListViewItem In neuron.Value.Items
+                    zeile &= vbTab & verknüpft.Text
+                Next
+                zeilen.Add(zeile)
+            Next
+            IO.File.WriteAllLines(datei, zeilen.ToArray())
         End Sub
 
         Private Sub initDB(ByVal dbOrdner)
-
+            datei = IO.Path.Combine(dbOrdner, "neurons.txt")
+            neurons = New Dictionary(Of String, ListView)(StringComparer.OrdinalIgnoreCase)
+            If Not IO.File.Exists(datei) Then Exit Sub
+            For Each zeile As String In IO.File.ReadAllLines(datei)
+                Dim teile() As String = zeile.Split(vbTab)
+                neurons(teile(0)) = New ListView
+                For i As Integer = 1 To teile.Length - 1
+                    neurons(teile(0)).Items.Add(teile(i), teile(i), -1)
+                Next
+            Next
         End Sub
 
         Public Sub New(ByVal dbOrdner As String)
             If Not IO.Directory.Exists(dbOrdner) Then
                 Try
+                    IO.Directory.CreateDirectory(dbOrdner)
                 Catch ex As Exception
                     MsgBox("Application Runtime Malfunction : Neurofinder DB cannot be found or created !" & vbCr & _
                            "Please reinstall " & Application.ProductName & _
@@ -158,7 +198,12 @@ Module NeuroFinder
             ' Without a database handle, learning is silently skipped.
             If NeuroDBHandle Is Nothing Then Exit Sub
             Try
-
+                ' The words of the folder and file names, without the drive and the file ending
+                Dim pfad As String = filePath
+                If pfad.Length >= 2 AndAlso pfad(1) = ":"c Then pfad = pfad.Substring(2)
+                Dim punkt As Integer = pfad.LastIndexOf("."c)
+                If punkt > pfad.LastIndexOfAny(New Char() {"\"c, "/"c}) Then pfad = pfad.Substring(0, punkt)
+                NeuroDBHandle.lerne(New List(Of String)(pfad.Split(New Char() {"\"c, "/"c, " "c, "_"c, "-"c, "."c}, StringSplitOptions.RemoveEmptyEntries)))
             Catch ex As Exception
 
             End Try
