@@ -133,7 +133,7 @@ namespace FastFind.Tests
                 var name = Get<TextBox>(d, "txtName");
                 var folders = Get<ListBox>(d, "lstFolders");
                 var drives = Get<CheckedListBox>(d, "lstDrives");
-                Assert.NotEqual(0, drives.Items.Count); // a fixed drive such as /C (see README)
+                Assert.NotEmpty(drives.Items); // a fixed drive such as /C (see README)
                 Call(d, "NewScope");
                 Assert.Contains("אין אף תיקייה", MessageOf(() => Call(d, "SaveAndClose")));
                 Assert.Contains("התיקייה לא קיימת", MessageOf(() => Call(d, "AddPath", folder + "/missing")));
