@@ -86,7 +86,9 @@ Public Class FindFastExplorer
         End If
         My.Settings.Laufwerk = laufwerk
         warten.Show()
-        warten.Refresh()
+        ' warten hides itself as it loads, so the first Show leaves it hidden
+        warten.Visible = True
+        Application.DoEvents()
         Dim dateien As New List(Of String)
         Sammeln(laufwerk, Endungen(kategorie), dateien)
         ListView1.BeginUpdate()
