@@ -94,7 +94,7 @@ public sealed class ResultList : System.Collections.IList
             {
                 var d = Describe(i);
                 // Dir sorts by full path so same-folder names stay grouped and ordered.
-                keys[i] = col == "Name" ? d.Name : d.Dir + "\\" + d.Name;
+                keys[i] = col == "Name" ? d.Name : d.Dir.EndsWith('\\') ? d.Dir + d.Name : d.Dir + "\\" + d.Name;
             });
             Array.Sort(keys, order, StringComparer.OrdinalIgnoreCase);
         }

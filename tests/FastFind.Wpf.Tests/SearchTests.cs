@@ -124,7 +124,7 @@ public class SearchTests
         Assert.Equal(("a.txt", @"D:\", false), list.Describe(2));
         string[] Names(ResultList? l) => Enumerable.Range(0, l!.Count).Select(i => ((Row)l[i]).Name).ToArray();
         Assert.Equal(["a.txt", "b.txt", "C.txt"], Names(list.Sorted("Name", false, default)));
-        Assert.Equal(["b.txt", "C.txt", "a.txt"], Names(list.Sorted("Dir", false, default)));
+        Assert.Equal(["C.txt", "b.txt", "a.txt"], Names(list.Sorted("Dir", false, default)));
         Assert.Equal(["b.txt", "a.txt", "C.txt"], Names(list.Sorted("Size", true, default)));
         var byDate = list.Sorted("Modified", false, default)!;
         Assert.Equal(["a.txt", "b.txt", "C.txt"], Names(byDate));
