@@ -65,6 +65,7 @@ Public Class startFrm
     ''' Quits without asking, unlike the toolbar button, and with the same abrupt End.
     ''' </summary>
     Private Sub ExitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitToolStripMenuItem.Click
+        FindFastIcon.Dispose()
         End
     End Sub
 
@@ -75,8 +76,10 @@ Public Class startFrm
     Private Sub ToolStripButton1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripButton1.Click
 
         ' End stops the process at once, so no FormClosing events, Dispose calls or Finally blocks
-        ' run, and any open explorer window goes with it. Only a Yes answer quits.
+        ' run, and any open explorer window goes with it; the tray icon is disposed by hand first.
+        ' Only a Yes answer quits.
         If MsgBox("Findfast beenden ?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+            FindFastIcon.Dispose()
             End
 
         End If
