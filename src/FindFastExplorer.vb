@@ -18,7 +18,7 @@ Public Class FindFastExplorer
             Case "notizen" : Return " .txt .rtf .nfo "
             Case "archive" : Return " .zip .rar .7z .tar .gz .cab "
             Case "programme" : Return " .exe .msi .bat .cmd .com "
-            Case "medien" : Return Endungen("bilder") & Endungen("audios") & Endungen("videos")
+            Case "medien" : Return (Endungen("bilder") & Endungen("audios") & Endungen("videos")).Replace("  ", " ")
         End Select
         Return ""
     End Function
@@ -28,7 +28,6 @@ Public Class FindFastExplorer
             Knoten(TreeView1.Nodes, laufwerk.Name, laufwerk.Name)
         Next
         ' The start window carries the tray icon and its menu while the program runs.
-        startFrm.Laufwerke.Text = My.Settings.Laufwerk
         startFrm.Show()
     End Sub
 
@@ -84,7 +83,6 @@ Public Class FindFastExplorer
             Status.Text = "Laufwerk oder Ordner nicht gefunden: " & laufwerk
             Exit Sub
         End If
-        My.Settings.Laufwerk = laufwerk
         warten.Show()
         ' warten hides itself as it loads, so the first Show leaves it hidden
         warten.Visible = True

@@ -20,7 +20,7 @@ Public Class FindFastTests
 
     <Fact>
     Public Sub Kategorie_listet_nur_ihre_Dateien()
-        Dim pfad As String = Ordner("a.txt", "unter/b.PDF", "c.mp3", "unter/tiefer/d.docx", "e.zip")
+        Dim pfad As String = Ordner("a.txt", "unter/b.PDF", "c.mp3", "unter/tiefer/d.docx", "e.zip", "LIESMICH")
         Using explorer As New FindFastExplorer
             explorer.Show("dokumente", pfad)
             Assert.Equal(New String() {"a.txt", "b.PDF", "d.docx"}, Namen(explorer.ListView1))
@@ -29,7 +29,6 @@ Public Class FindFastTests
             Assert.Equal("1 KB", zeile.SubItems(2).Text)
             Assert.Equal(View.Details, explorer.ListView1.View)
             Assert.Equal("3 Dateien gefunden in " & pfad, explorer.Status.Text)
-            Assert.Equal(pfad, Global.My.MySettings.Default.Laufwerk)
             Assert.False(Global.My.MyProject.Forms.warten.Visible)
 
             explorer.Show("medien", pfad)
@@ -113,11 +112,16 @@ Public Class FindFastTests
 
     <Fact>
     Public Sub NeuroFinder_lernt_die_Woerter_eines_Pfades()
-        Dim finder As New NeuroFinder.neuroFinder
-        finder.learn("C:\Reise 2008\Rom_Kolosseum.jpg")
-        finder.learn("D:\Rezepte\Pizza-Teig.txt")
-        Dim neu As New NeuroFinder.neuroFinder
-        Assert.Equal(New String() {"Reise", "2008", "Kolosseum"}, neu.find("rom").ToArray())
-        Assert.Equal(New String() {"Rezepte", "Pizza"}, neu.find("Teig").ToArray())
+        ' The store lies beside the running program, which is the test host here.
+        Try
+            Dim finder As New NeuroFinder.neuroFinder
+            finder.learn("C:\Reise 2008\Rom_Kolosseum.jpg")
+            finder.learn("D:\Rezepte\Pizza-Teig.txt")
+            Dim neu As New NeuroFinder.neuroFinder
+            Assert.Equal(New String() {"Reise", "2008", "Kolosseum"}, neu.find("rom").ToArray())
+            Assert.Equal(New String() {"Rezepte", "Pizza"}, neu.find("Teig").ToArray())
+        Finally
+            Directory.Delete(Path.Combine(Application.StartupPath, "neuroDB"), True)
+        End Try
     End Sub
 End Class
