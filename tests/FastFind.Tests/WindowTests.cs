@@ -54,8 +54,11 @@ namespace FastFind.Tests
                 Assert.Equal(0, list.SelectedIndices[0]);
                 string path = a + @"\plan.md";
                 Key(f, "OnBoxKey", Keys.Enter);
+                Lines(log, 1);
                 Key(f, "OnListKey", Keys.Enter | Keys.Control);
+                Lines(log, 2);
                 list.ContextMenuStrip.Items[0].PerformClick();
+                Lines(log, 3);
                 list.ContextMenuStrip.Items[1].PerformClick();
                 Assert.Equal(new[] { path, "/select," + path, path, "/select," + path }, Lines(log, 4));
                 Key(f, "OnListKey", Keys.C | Keys.Control);
