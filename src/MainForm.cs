@@ -554,8 +554,9 @@ namespace FastFind
                 var psi = new ProcessStartInfo(Application.ExecutablePath);
                 psi.Verb = "runas"; psi.UseShellExecute = true;
                 // Quotes are removed so the query stays a single argument, which MainForm receives
-                // as its initial text.
-                if (box.Text.Length > 0) psi.Arguments = "\"" + box.Text.Replace("\"", "") + "\"";
+                // as its initial text; trailing backslashes are doubled so they don't escape the closing quote.
+                string q = box.Text.Replace("\"", "");
+                if (box.Text.Length > 0) psi.Arguments = "\"" + q + new string('\\', q.Length - q.TrimEnd('\\').Length) + "\"";
                 Process.Start(psi);
                 // Closes only after Process.Start succeeds. If elevation is declined it throws,
                 // and this window stays open.
