@@ -172,7 +172,7 @@ public sealed class Volume
             *(long*)rd = next; *(int*)(rd + 8) = 0x3300; *(int*)(rd + 12) = 0; *(long*)(rd + 16) = 0; *(long*)(rd + 24) = 1; *(long*)(rd + 32) = (long)id;
             // The call blocks until at least one byte of new records is available, so this thread
             // sleeps between changes; any failure ends watching for this volume.
-            if (!DeviceIoControl(h!, 590011 /*FSCTL_READ_USN_JOURNAL*/, rd, 40, buf, 1 << 18, out int ret, 0)) return;
+            if (!DeviceIoControl(h!, 590011 /*FSCTL_READ_USN_JOURNAL*/, rd, 40, buf, 1 << 18, out int ret, 0)) { NativeMemory.Free(buf); return; }
             next = *(long*)buf;
             // The write lock covers the whole buffer, so searches never see a half-applied batch.
             rw.EnterWriteLock(); try { Apply(buf + 8, buf + ret, true); } finally { rw.ExitWriteLock(); }
