@@ -97,7 +97,7 @@ namespace FastFind {
                                 if (frn == 5 || frn >= 0x7FFFFFF0 || prn >= 0x7FFFFFF0 || nlen <= 0) { /* skip hostile refs */ }
                                 else {
                                     int n = Encoding.UTF8.GetBytes((char*)(p + noff), nlen / 2, pn, nameBuf.Length);
-                                    var i = ix.Add(pn, n, root, (attr & 0x10) != 0);
+                                    var i = ix.Add(pn, n, root, (attr & Native.FILE_ATTRIBUTE_DIRECTORY) != 0);
                                     if (frn >= frn2ix.Length) Array.Resize(ref frn2ix, (int)Math.Min(0x7FFFFFF0L, Math.Max(frn + 1, frn2ix.Length * 2L)));
                                     // Stored as index plus one so a zero slot means the reference
                                     // was never seen.
@@ -152,7 +152,7 @@ namespace FastFind {
                                 // under a single lock.
                                 lock (ix) {
                                     for (int i = 0; i < names.Count; i++) {
-                                        bool dir = (attrs[i] & 0x10) != 0;
+                                        bool dir = (attrs[i] & Native.FILE_ATTRIBUTE_DIRECTORY) != 0;
                                         int idx = ix.Add(names[i], item.Key, dir);
                                         // Reparse points (0x400) are listed but not entered, which
                                         // avoids link loops and double counting.

@@ -49,10 +49,10 @@ namespace FastFind
                 try
                 {
                     if (di.DriveType != DriveType.Fixed || !di.IsReady) continue;
-                    string xx = di.Name.Substring(0, 2);
-                    driveLetters.Add(xx);
-                    bool chk = s.Drives.Count == 0 || s.Drives.Exists(x => string.Equals(x, xx, StringComparison.OrdinalIgnoreCase));
-                    lstDrives.Items.Add(xx + "  " + di.DriveFormat + "  " + (di.TotalSize >> 30) + "GB", chk);
+                    string letter = di.Name.Substring(0, 2);
+                    driveLetters.Add(letter);
+                    bool chk = s.Drives.Count == 0 || s.Drives.Exists(x => string.Equals(x, letter, StringComparison.OrdinalIgnoreCase));
+                    lstDrives.Items.Add(letter + "  " + di.DriveFormat + "  " + (di.TotalSize >> 30) + "GB", chk);
                 }
                 catch { }
             }

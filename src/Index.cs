@@ -9,7 +9,7 @@ namespace FastFind {
     /// Off[i] to Off[i+1]-1, so Off always holds Count+1 valid offsets.
     /// </summary>
     sealed class Index {
-        const int Magic = ((int)'F') | ((int)'F' << 8) | ((int)'X' << 16) | ((int)'3' << 24);
+        const int Magic = 'F' | ('F' << 8) | ('X' << 16) | ('3' << 24);
         public byte[] Blob = new byte[4 << 20];
         public int[] Off = new int[1 << 16];
         public int[] Parent = new int[1 << 16];

@@ -82,7 +82,6 @@ namespace FastFind
             ClientSize = new Size(1100, 680);
             StartPosition = FormStartPosition.CenterScreen;
             KeyPreview = true;
-            try { Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath); } catch { }
 
             var top = new Panel { Dock = DockStyle.Top, Height = 44, Padding = new Padding(8, 8, 8, 4) };
             chkExact.Text = "חיפוש מדויק";
@@ -342,7 +341,7 @@ namespace FastFind
             var i = ix;
             if (i == null) return;
             string q = box.Text;
-            bool ex = chkExact.Checked;
+            bool exact = chkExact.Checked;
             Scope sc = CurrentScope();
             string scName = sc == null ? null : sc.Name;
             // Copies the scope folders so the pool task is unaffected if settings change during
@@ -352,11 +351,11 @@ namespace FastFind
             {
                 if (scFolders == null)
                 {
-                    return Searcher.Run(i, q, ex, null);
+                    return Searcher.Run(i, q, exact, null);
                 }
                 int missing;
                 byte[] m = GetMask(i, scFolders, out missing);
-                var r = Searcher.Run(i, q, ex, m);
+                var r = Searcher.Run(i, q, exact, m);
                 string note = "בתוך: " + scName;
                 if (missing > 0)
                     note += missing == scFolders.Count

@@ -54,12 +54,12 @@ namespace FastFind
             }
             Console.WriteLine("index: {0:N0} entries via {1} in {2:0.00}s", ix.Count, src, sw.Elapsed.TotalSeconds);
             // --scope "a;b" builds a bitmask of every entry under those folders for the search to use.
-            System.Diagnostics.Stopwatch swm = null;
+            Stopwatch swm = null;
             byte[] mask = null;
             int maskMissing = 0;
             if (scope != null)
             {
-                swm = System.Diagnostics.Stopwatch.StartNew();
+                swm = Stopwatch.StartNew();
                 // The scope list is split on ';' the same way as --roots.
                 mask = Searcher.BuildMask(ix, new List<string>(scope.Split(';')), out maskMissing);
                 Console.WriteLine("scope mask in {0:0} ms, missing folders: {1}",

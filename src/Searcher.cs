@@ -181,7 +181,7 @@ namespace FastFind
                 byte v = 2;
                 // The walk is capped at the chain buffer size. A chain cut off at the cap keeps
                 // the default verdict 2.
-                while (cur >= 0 && cnt < 600)
+                while (cur >= 0 && cnt < chain.Length)
                 {
                     if (mask[cur] != 0) { v = mask[cur]; break; }
                     chain[cnt++] = cur; cur = ix.Parent[cur];
