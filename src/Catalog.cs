@@ -181,7 +181,7 @@ public sealed class Row
         stat = true;
         try
         {
-            System.IO.FileSystemInfo f = IsDir ? new DirectoryInfo(Full) : new FileInfo(Full);
+            FileSystemInfo f = IsDir ? new DirectoryInfo(Full) : new FileInfo(Full);
             if (!f.Exists) return;
             Time = f.LastWriteTime;
             mod = Time.ToString("yyyy-MM-dd HH:mm");

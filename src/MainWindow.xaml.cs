@@ -82,7 +82,7 @@ public partial class MainWindow : Window
 		// Each search cancels the previous one and owns its own source; results are applied only
 		// while this source is still the latest, so a slow older query can never overwrite a newer
 		// one.
-		var cur = this.cts = new CancellationTokenSource();
+		var cur = cts = new CancellationTokenSource();
 		// Snapshot the UI state before leaving the thread
 		var q = Q.Text;
 		var col = sortCol;
@@ -272,7 +272,7 @@ public partial class MainWindow : Window
 				for (var i = 0; i < list.Count; i++)
 				{
 					var r = new Row(list, i);
-					w.WriteLine(csv ? $"{Bc(r.Name)},{Bc(r.Dir)},{Bc(r.Size)},{Bc(r.Modified)}" : r.Full);
+					w.WriteLine(csv ? $"{CsvField(r.Name)},{CsvField(r.Dir)},{CsvField(r.Size)},{CsvField(r.Modified)}" : r.Full);
 				}
 			});
 			Status.Text = $"Exported {list.Count:N0} items to {file}";
@@ -284,7 +284,7 @@ public partial class MainWindow : Window
 	/// Every field is quoted and inner quotes are doubled, e.g. a"b becomes "a""b", so commas and
 	/// quotes in names survive CSV parsing.
 	/// </summary>
-	internal static string Bc(string v) => '"' + v.Replace("\"", "\"\"") + '"';
+	internal static string CsvField(string v) => '"' + v.Replace("\"", "\"\"") + '"';
 
 	// ---- inputs ----
 	string? Ask(string title, string initial)
@@ -329,9 +329,9 @@ public partial class MainWindow : Window
 	{
 		// Rows are compared by Index rather than by reference, since each Row may be a separate
 		// wrapper over the same result entry.
-		var rest = L.SelectedItems.Cast<Row>().Select(r => r.Index).ToHashSet();
+		var selected = L.SelectedItems.Cast<Row>().Select(r => r.Index).ToHashSet();
 		L.SelectedItems.Clear();
-		foreach (Row r in L.Items) if (!rest.Contains(r.Index)) L.SelectedItems.Add(r);
+		foreach (Row r in L.Items) if (!selected.Contains(r.Index)) L.SelectedItems.Add(r);
 	}
 
 	void OnCopyTo(object s, RoutedEventArgs e) => Transfer(false);

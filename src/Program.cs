@@ -95,7 +95,7 @@ internal static class Theme
     public static void Init()
     {
         // A missing or unreadable settings file is ignored and the light theme is used.
-        try { Dark = System.Text.Json.JsonSerializer.Deserialize<Settings>(System.IO.File.ReadAllText(FastFind.Theme.File))?.Dark ?? false; } catch { }
+        try { Dark = System.Text.Json.JsonSerializer.Deserialize<Settings>(System.IO.File.ReadAllText(File))?.Dark ?? false; } catch { }
         Apply();
     }
 
@@ -110,8 +110,8 @@ internal static class Theme
         Dark = dark;
         try
         {
-            Directory.CreateDirectory(Path.GetDirectoryName(FastFind.Theme.File)!);
-            System.IO.File.WriteAllText(FastFind.Theme.File, System.Text.Json.JsonSerializer.Serialize(new Settings(dark)));
+            Directory.CreateDirectory(Path.GetDirectoryName(File)!);
+            System.IO.File.WriteAllText(File, System.Text.Json.JsonSerializer.Serialize(new Settings(dark)));
         }
         catch { }
         Apply();

@@ -204,7 +204,7 @@ public sealed class Volume
         {
             int from = (int)((long)n * p / parts), upto = (int)((long)n * (p + 1) / parts);
             // The window runs primary.Length - 1 chars past the chunk end so a match straddling
-            // the boundary is still found, while 174 drops matches that start past it.
+            // the boundary is still found, while the check below drops matches that start past it.
             var window = lower.AsSpan(from, Math.Min(n, upto + primary.Length - 1) - from);
             var list = new List<int>();
             for (int rel = 0; rel < upto - from;)
